@@ -67,7 +67,7 @@ Public NotInheritable Class FormShield
     Private _noiseColor2 As Color = Color.SteelBlue
     Private _noiseLevel As Integer = 50
 
-    Private _imageBorderStyle As BorderStyle = BorderStyle.Solid
+    Private _imageBorderStyle As BorderStyle = ixveNex.WebControls.BorderStyle.Solid
     Private _imageBorderWidth As Unit = 1
     Private _imageBorderColor As Color = Color.Black
 
@@ -170,7 +170,7 @@ Public NotInheritable Class FormShield
                     NoiseColor2 = Color.Khaki
                     NoiseLevel = 8
 
-                    ImageBorderStyle = BorderStyle.Dash
+                    ImageBorderStyle = ixveNex.WebControls.BorderStyle.Dash
                     ImageBorderColor = Color.Silver
 
                 Case PresetStyle.Sea
@@ -810,8 +810,8 @@ Public NotInheritable Class FormShield
             If Me.NoiseLevel <> 50 Then properties.Append("&noiseLevel=" + HttpUtility.UrlEncodeUnicode(Me.NoiseLevel.ToString(System.Globalization.CultureInfo.InvariantCulture)))
         End If
 
-        If Me.ImageBorderStyle <> BorderStyle.Solid Then properties.Append("&imageBorderStyle=" + HttpUtility.UrlEncodeUnicode(Me.ImageBorderStyle.ToString))
-        If Me.ImageBorderStyle <> BorderStyle.None Then
+        If Me.ImageBorderStyle <> ixveNex.WebControls.BorderStyle.Solid Then properties.Append("&imageBorderStyle=" + HttpUtility.UrlEncodeUnicode(Me.ImageBorderStyle.ToString))
+        If Me.ImageBorderStyle <> ixveNex.WebControls.BorderStyle.None Then
             If Me.ImageBorderWidth.Value <> 1 Then properties.Append("&imageBorderWidth=" + HttpUtility.UrlEncodeUnicode(Me.ImageBorderWidth.Value.ToString(System.Globalization.CultureInfo.InvariantCulture)))
             If Me.ImageBorderColor.ToArgb <> Color.Black.ToArgb Then properties.Append("&imageBorderColor=" + HttpUtility.UrlEncodeUnicode(Me.ImageBorderColor.ToArgb.ToString(System.Globalization.CultureInfo.InvariantCulture)))
         End If
@@ -855,7 +855,7 @@ Public NotInheritable Class FormShield
     End Function
 
     Private Function ConvertBorderStyle(ByVal style As BorderStyle) As Drawing2D.DashStyle
-        If style = BorderStyle.Random Then
+        If style = ixveNex.WebControls.BorderStyle.Random Then
             Return [Enum].Parse(GetType(Drawing2D.DashStyle), GetRandomBorderStyle().ToString)
         Else
             Return [Enum].Parse(GetType(Drawing2D.DashStyle), style.ToString)
@@ -981,7 +981,7 @@ Public NotInheritable Class FormShield
             canvas.DrawRectangle(borderPen, 0, 0, area.Width - 1, area.Height - 1)
         Else
             ' If the ImageBorderWidth is greather than 1 then adjust the drawing position so that all borders are rendered within the bitmap
-            canvas.DrawRectangle(borderPen, CType(Me.ImageBorderWidth.Value, Integer) / 2, CType(Me.ImageBorderWidth.Value, Integer) / 2, area.Width - CType(Me.ImageBorderWidth.Value, Integer), area.Height - CType(Me.ImageBorderWidth.Value, Integer))
+            canvas.DrawRectangle(borderPen, CType(Me.ImageBorderWidth.Value, Integer) / 2.0F, CType(Me.ImageBorderWidth.Value, Integer) / 2.0F, area.Width - CType(Me.ImageBorderWidth.Value, Integer), area.Height - CType(Me.ImageBorderWidth.Value, Integer))
         End If
     End Sub
 
@@ -1195,7 +1195,7 @@ Public NotInheritable Class FormShield
         End If
         If Me.NoiseFillStyle <> FillStyle.None Then DrawNoise(canvas, area)
 
-        If Me.ImageBorderStyle <> BorderStyle.None Then
+        If Me.ImageBorderStyle <> ixveNex.WebControls.BorderStyle.None Then
             ' Set the SmoothingMode to default
             canvas.SmoothingMode = Drawing2D.SmoothingMode.Default
 
@@ -1485,7 +1485,7 @@ Public NotInheritable Class FormShield
         NoiseColor2 = Color.SteelBlue
         NoiseLevel = 50
 
-        ImageBorderStyle = BorderStyle.Solid
+        ImageBorderStyle = ixveNex.WebControls.BorderStyle.Solid
         ImageBorderWidth = 1
         ImageBorderColor = Color.Black
 

@@ -54,6 +54,18 @@ Public Enum FillStyle
 End Enum
 
 ''' <summary>
+''' Represents the font style to use when drawing the text
+''' </summary>
+Public Enum FontStyle
+	Random = -1
+	Regular
+	Bold
+	Italic
+	Underline
+	Strikeout
+End Enum
+
+''' <summary>
 ''' Represents the direction to use when filling the image with a gradient
 ''' </summary>
 Public Enum GradientStyle
@@ -65,6 +77,66 @@ Public Enum GradientStyle
 	Vertical
 	ForwardDiagonal
 	BackwardDiagonal
+End Enum
+
+''' <summary>
+''' Represents the pattern to use when filling with a hatch
+''' </summary>
+Public Enum HatchStyle
+	Random = -1
+	Horizontal
+	Vertical
+	ForwardDiagonal
+	BackwardDiagonal
+	LargeGrid
+	DiagonalCross
+	Percent05
+	Percent10
+	Percent20
+	Percent25
+	Percent30
+	Percent40
+	Percent50
+	Percent60
+	Percent70
+	Percent75
+	Percent80
+	Percent90
+	LightDownwardDiagonal
+	LightUpwardDiagonal
+	DarkDownwardDiagonal
+	DarkUpwardDiagonal
+	WideDownwardDiagonal
+	WideUpwardDiagonal
+	LightVertical
+	LightHorizontal
+	NarrowVertical
+	NarrowHorizontal
+	DarkVertical
+	DarkHorizontal
+	DashedDownwardDiagonal
+	DashedUpwardDiagonal
+	DashedHorizontal
+	DashedVertical
+	SmallConfetti
+	LargeConfetti
+	ZigZag
+	Wave
+	DiagonalBrick
+	HorizontalBrick
+	Weave
+	Plaid
+	Divot
+	DottedGrid
+	DottedDiamond
+	Shingle
+	Trellis
+	Sphere
+	SmallGrid
+	SmallCheckerBoard
+	LargeCheckerBoard
+	OutlinedDiamond
+	SolidDiamond
 End Enum
 
 ''' <summary>
