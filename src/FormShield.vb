@@ -553,8 +553,8 @@ Public NotInheritable Class FormShield
 
                 ElseIf Me.PersistenceMethod = PersistenceMethod.FormField Then
 
-                    ' If the persistence method is set to FormField and in a postback then restore the Text property from the form field (otherwise the designer throws an exception that the control doesn't exist)
-                    If Page.IsPostBack AndAlso Not Me.Page.Request.Form(formFieldName) Is Nothing Then
+                    ' If the persistence method is set to FormField and in a postback then restore the Text property from the form field once, before the field exists again (otherwise the designer throws an exception that the control doesn't exist)
+                    If Page.IsPostBack AndAlso Not Me.Page.Request.Form(formFieldName) Is Nothing AndAlso Me.FindControl(formShieldID) Is Nothing Then
                         Me.Text = Decrypt(Me.Page.Request.Form(formFieldName))
                     End If
 
