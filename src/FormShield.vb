@@ -207,7 +207,7 @@ Public NotInheritable Class FormShield
                     NoiseFillStyle = FillStyle.None
                     ImageBorderColor = Color.Silver
 
-                Case PresetStyle.Default
+                Case PresetStyle.NotSet, PresetStyle.Default
 
                     Exit Property
 
@@ -288,8 +288,8 @@ Public NotInheritable Class FormShield
             If value.Type <> UnitType.Pixel Then
                 Throw New ArgumentException("Width must be specified in pixels.")
             Else
-                If value.Value <= 0 Then
-                    Throw New ArgumentException("Width must be greater than 0px.")
+                If value.Value <= 0 OrElse value.Value > 1000 Then
+                    Throw New ArgumentException("Width must be greater than 0px and at most 1000px.")
                 Else
                     _width = value
                 End If
@@ -306,8 +306,8 @@ Public NotInheritable Class FormShield
             If value.Type <> UnitType.Pixel Then
                 Throw New ArgumentException("Height must be specified in pixels.")
             Else
-                If value.Value <= 0 Then
-                    Throw New ArgumentException("Height must be greater than 0px.")
+                If value.Value <= 0 OrElse value.Value > 1000 Then
+                    Throw New ArgumentException("Height must be greater than 0px and at most 1000px.")
                 Else
                     _height = value
                 End If
@@ -721,7 +721,7 @@ Public NotInheritable Class FormShield
 
     Private ReadOnly Property IsSessionStateAvailable() As Boolean
         Get
-            If Me.Page Is GetType(System.Web.SessionState.IRequiresSessionState) AndAlso Not Me.Page Is GetType(System.Web.SessionState.IReadOnlySessionState) Then
+            If TypeOf Me.Page Is System.Web.SessionState.IRequiresSessionState AndAlso Not TypeOf Me.Page Is System.Web.SessionState.IReadOnlySessionState AndAlso Not Me.Context.Session Is Nothing Then
                 Return True
             Else
                 Return False
@@ -733,7 +733,7 @@ Public NotInheritable Class FormShield
         MyBase.AddAttributesToRender(writer)
 
         With writer
-            .AddAttribute(HtmlTextWriterAttribute.Src, BuildUrl() + BuildQueryString(), False)
+            .AddAttribute(HtmlTextWriterAttribute.Src, HttpUtility.HtmlAttributeEncode(BuildUrl()) + BuildQueryString(), False)
 
             If AlternateText.Length > 0 Then .AddAttribute(HtmlTextWriterAttribute.Alt, AlternateText)
             If ImageAlign <> ImageAlign.NotSet Then .AddAttribute(HtmlTextWriterAttribute.Align, ImageAlign.ToString.ToLower(System.Globalization.CultureInfo.InvariantCulture))
@@ -963,11 +963,13 @@ Public NotInheritable Class FormShield
         End If
 
         canvas.FillRectangle(fillBrush, area)
+        fillBrush.Dispose()
 
         If fill = FillStyle.SolidHatch Or fill = FillStyle.GradientHatch Then
             fillBrush = New Drawing2D.HatchBrush(hatch, Me.BackColor2, Drawing.Color.Transparent)
 
             canvas.FillRectangle(fillBrush, area)
+            fillBrush.Dispose()
         End If
     End Sub
 
@@ -983,6 +985,7 @@ Public NotInheritable Class FormShield
             ' If the ImageBorderWidth is greather than 1 then adjust the drawing position so that all borders are rendered within the bitmap
             canvas.DrawRectangle(borderPen, CType(Me.ImageBorderWidth.Value, Integer) / 2.0F, CType(Me.ImageBorderWidth.Value, Integer) / 2.0F, area.Width - CType(Me.ImageBorderWidth.Value, Integer), area.Height - CType(Me.ImageBorderWidth.Value, Integer))
         End If
+        borderPen.Dispose()
     End Sub
 
     Private Sub DrawForeground(ByVal canvas As System.Drawing.Graphics, ByVal area As System.Drawing.RectangleF)
@@ -1005,6 +1008,7 @@ Public NotInheritable Class FormShield
             length -= 1
             textFont = New Drawing.Font("Arial", length, drawingFontStyle, GraphicsUnit.Pixel)
             fontSize = canvas.MeasureString(Text, textFont, Drawing.PointF.Empty, Drawing.StringFormat.GenericDefault)
+            textFont.Dispose()
         Loop While fontSize.Width > area.Width Or fontSize.Height > area.Height
 
         ' Adjust the font length slightly so that it sits nicely within the image
@@ -1034,6 +1038,7 @@ Public NotInheritable Class FormShield
 
             textFont = New Drawing.Font(characterFont(i), length, drawingFontStyle, GraphicsUnit.Pixel)
             characterSize(i) = canvas.MeasureString(Text.Substring(i, 1), textFont, Drawing.PointF.Empty, Drawing.StringFormat.GenericTypographic).Width
+            textFont.Dispose()
 
             totalSize += characterSize(i)
 
@@ -1046,7 +1051,7 @@ Public NotInheritable Class FormShield
                         If (effect And TextEffect.EqualSpacing) <> 0 Then
                             characterSize(j) += fontHeight
                         ElseIf (effect And TextEffect.VariableSpacing) <> 0 Then
-                            characterSize(j) += _random.Next(0, CInt(fontHeight))
+                            characterSize(j) += _random.Next(0, CInt(Math.Max(0, fontHeight)))
                         End If
                     End If
 
@@ -1058,7 +1063,9 @@ Public NotInheritable Class FormShield
         Dim glyphPath As New Drawing2D.GraphicsPath
 
         Dim x As Single = (area.Width - totalSize) / 2
-        Dim y As Single = (area.Height - New Drawing.Font("Arial", length, drawingFontStyle, GraphicsUnit.Pixel).GetHeight(canvas)) / 2
+        textFont = New Drawing.Font("Arial", length, drawingFontStyle, GraphicsUnit.Pixel)
+        Dim y As Single = (area.Height - textFont.GetHeight(canvas)) / 2
+        textFont.Dispose()
 
         Dim thisGlyph As Drawing2D.GraphicsPath
         For i = 0 To Text.Length - 1
@@ -1079,6 +1086,9 @@ Public NotInheritable Class FormShield
 
             thisGlyph.Transform(matrix)
             glyphPath.AddPath(thisGlyph, False)
+            thisGlyph.Dispose()
+            matrix.Dispose()
+            textFont.Dispose()
 
             x += characterSize(i)
         Next
@@ -1109,13 +1119,16 @@ Public NotInheritable Class FormShield
         End If
 
         canvas.FillPath(fillBrush, glyphPath)
+        fillBrush.Dispose()
 
         ' If required render the HatchBrush in a shade of the Forecolor
         If fill = FillStyle.SolidHatch Or fill = FillStyle.GradientHatch Then
             fillBrush = New Drawing2D.HatchBrush(hatch, Me.ForeColor2, Drawing.Color.Transparent)
 
             canvas.FillPath(fillBrush, glyphPath)
+            fillBrush.Dispose()
         End If
+        glyphPath.Dispose()
     End Sub
 
     Public Sub DrawNewText()
@@ -1144,12 +1157,13 @@ Public NotInheritable Class FormShield
 
         Dim i As Integer
         Dim imageHeight As Integer = CType(area.Height, Integer)
-        Dim pixelLength As Integer = CType(Math.Max(area.Width, area.Height) / 50, Integer)
+        Dim pixelLength As Integer = Math.Max(2, CType(Math.Max(area.Width, area.Height) / 50, Integer))
         Dim imageWidth As Integer = CType(area.Width, Integer)
 
         For i = 0 To CType(area.Width * area.Height / Me.NoiseLevel, Integer)
             canvas.FillRectangle(fillBrush, _random.Next(0, imageWidth), _random.Next(0, imageHeight), _random.Next(0, pixelLength), _random.Next(0, pixelLength))
         Next
+        fillBrush.Dispose()
 
         If fill = FillStyle.SolidHatch Or fill = FillStyle.GradientHatch Then
 
@@ -1158,6 +1172,7 @@ Public NotInheritable Class FormShield
             For i = 0 To CType(area.Width * area.Height / Me.NoiseLevel, Integer)
                 canvas.FillRectangle(fillBrush, _random.Next(0, imageWidth), _random.Next(0, imageHeight), _random.Next(0, pixelLength), _random.Next(0, pixelLength))
             Next
+            fillBrush.Dispose()
 
         End If
     End Sub
@@ -1205,6 +1220,7 @@ Public NotInheritable Class FormShield
             canvas.SmoothingMode = originalSmoothing
         End If
 
+        canvas.Dispose()
         Return output
     End Function
 
@@ -1312,7 +1328,9 @@ Public NotInheritable Class FormShield
 
     Private Shared Function CreateSecretKey() As Byte()
         Dim provider As New TripleDESCryptoServiceProvider
-        provider.GenerateKey()
+        ' Derive the key from the application's machine key, so that it holds across restarts and on every server that shares the <machineKey>
+        Dim machineSigned As String = System.Web.Security.MachineKey.Encode(ASCIIEncoding.UTF8.GetBytes("FormShield"), System.Web.Security.MachineKeyProtection.Validation)
+        provider.Key = New Rfc2898DeriveBytes(machineSigned, ASCIIEncoding.UTF8.GetBytes("FormShield")).GetBytes(provider.KeySize \ 8)
         Return provider.Key
     End Function
 
@@ -1334,7 +1352,9 @@ Public NotInheritable Class FormShield
 
                 ' Parse the QueryString and re-create the required properties
                 ParseQueryString()
-                GenerateImage().Save(stream, ConvertImageFormat(Me.ImageFormat))
+                Using image As Drawing.Bitmap = GenerateImage()
+                    image.Save(stream, ConvertImageFormat(Me.ImageFormat))
+                End Using
 
                 With HttpContext.Current
                     .Response.Clear()

@@ -94,8 +94,10 @@ Public Class ControlTests
         Dim shield As FormShield = NewShield()
         Assert.Throws(Of ArgumentException)(Sub() shield.Width = Unit.Percentage(50))
         Assert.Throws(Of ArgumentException)(Sub() shield.Width = Unit.Pixel(0))
+        Assert.Throws(Of ArgumentException)(Sub() shield.Width = Unit.Pixel(1001))
         Assert.Throws(Of ArgumentException)(Sub() shield.Height = Unit.Point(20))
         Assert.Throws(Of ArgumentException)(Sub() shield.Height = Unit.Pixel(-1))
+        Assert.Throws(Of ArgumentException)(Sub() shield.Height = Unit.Pixel(1001))
         Assert.Throws(Of ArgumentException)(Sub() shield.ImageBorderWidth = Unit.Percentage(10))
         Assert.Throws(Of ArgumentException)(Sub() shield.ImageBorderWidth = Unit.Pixel(0))
         Assert.Throws(Of ArgumentException)(Sub() shield.Fonts = New String() {})
@@ -150,9 +152,11 @@ Public Class ControlTests
         shield.ForeFillStyle = FillStyle.Solid
         shield.DrawNewText()
         Assert.Contains(Color.Black.ToArgb(), Colors(shield.GenerateImage()))
+        shield.TextEffect = TextEffect.VariableSpacing
+        Assert.Contains(Color.Black.ToArgb(), Colors(shield.GenerateImage()))
 
         shield.ForeFillStyle = FillStyle.None
-        shield.Width = Unit.Pixel(250)
+        shield.NoiseLevel = 1
         shield.NoiseFillStyle = FillStyle.Solid
         shield.NoiseColor = Color.Red
         Assert.Contains(Color.Red.ToArgb(), Colors(shield.GenerateImage()))

@@ -52,6 +52,7 @@ Public Class PageTests
         Assert.Contains("width=""300px""", tag)
         Assert.Contains("height=""60px""", tag)
         Assert.Contains("align=""middle""", tag)
+        Assert.Contains("src=""/ViewState.aspx/a&quot;b?__formShieldID=Shield&", ImageTag(GetPage("/ViewState.aspx/a%22b")))
     End Sub
 
     <Fact> _
@@ -81,11 +82,19 @@ Public Class PageTests
     End Sub
 
     <Theory> _
-    <InlineData("/ViewState.aspx")> _
-    <InlineData("/Session.aspx")> _
-    <InlineData("/FormField.aspx")> _
-    Public Sub AcceptsTheRightAnswer(ByVal path As String)
+    <InlineData("/ViewState.aspx", False)> _
+    <InlineData("/Session.aspx", False)> _
+    <InlineData("/FormField.aspx", False)> _
+    <InlineData("/ViewState.aspx", True)> _
+    <InlineData("/FormField.aspx", True)> _
+    Public Sub AcceptsTheRightAnswer(ByVal path As String, ByVal restart As Boolean)
         Dim page As String = GetPage(path)
+        If restart Then
+            ' Touching Web.config restarts the application before the answer comes back
+            IO.File.SetLastWriteTimeUtc(IO.Path.Combine(Environment.GetEnvironmentVariable("FORMSHIELD_SITE"), "Web.config"), DateTime.UtcNow)
+            Threading.Thread.Sleep(2000)
+            GetPage("/Default.aspx")
+        End If
         Assert.Contains("Right: you typed the text in the picture.", PostAnswer(path, page, ClearText(page)))
     End Sub
 
