@@ -34,16 +34,16 @@ Namespace Design
         ''' Returns the HTML that represents the control at design time.
         ''' </summary>
         Public Overrides Function GetDesignTimeHtml() As String
-            Dim tlc As FormShield = Me.Component
+            Dim shield As FormShield = Me.Component
 
             ' With no FormShield to read, the empty placeholder is shown instead of rendering.
-            If tlc Is Nothing Then
+            If shield Is Nothing Then
                 Return GetEmptyDesignTimeHtml()
             End If
 
             ' Only renders the real control when RenderInDesignMode is True; otherwise a
             ' placeholder names the reason.
-            If tlc.RenderInDesignMode Then
+            If shield.RenderInDesignMode Then
                 Return MyBase.GetDesignTimeHtml()
             Else
                 Return MyBase.CreatePlaceHolderDesignTimeHtml("RenderInDesignMode is False.")
