@@ -989,9 +989,9 @@ Public NotInheritable Class FormShield
     End Sub
 
     Private Sub DrawForeground(ByVal canvas As System.Drawing.Graphics, ByVal area As System.Drawing.RectangleF)
-        Dim fontHeight As Single
+        Dim spacing As Single
 
-        Dim length As Single = area.Height + 1
+        Dim emSize As Single = area.Height + 1
 
         Dim drawingFontStyle As Drawing.FontStyle = ConvertFontStyle(Me.FontStyle)
 
@@ -1002,17 +1002,17 @@ Public NotInheritable Class FormShield
 
         ' Determine the optimal font size
         Dim textFont As Drawing.Font
-        Dim fontSize As Drawing.SizeF
+        Dim textSize As Drawing.SizeF
 
         Do
-            length -= 1
-            textFont = New Drawing.Font("Arial", length, drawingFontStyle, GraphicsUnit.Pixel)
-            fontSize = canvas.MeasureString(Text, textFont, Drawing.PointF.Empty, Drawing.StringFormat.GenericDefault)
+            emSize -= 1
+            textFont = New Drawing.Font("Arial", emSize, drawingFontStyle, GraphicsUnit.Pixel)
+            textSize = canvas.MeasureString(Text, textFont, Drawing.PointF.Empty, Drawing.StringFormat.GenericDefault)
             textFont.Dispose()
-        Loop While fontSize.Width > area.Width Or fontSize.Height > area.Height
+        Loop While textSize.Width > area.Width Or textSize.Height > area.Height
 
         ' Adjust the font length slightly so that it sits nicely within the image
-        length -= length / 8
+        emSize -= emSize / 8
 
         ' Determine the size of each character in the string
         Dim i, j As Integer
@@ -1036,22 +1036,22 @@ Public NotInheritable Class FormShield
                 characterFont(i) = Fonts(0)
             End If
 
-            textFont = New Drawing.Font(characterFont(i), length, drawingFontStyle, GraphicsUnit.Pixel)
+            textFont = New Drawing.Font(characterFont(i), emSize, drawingFontStyle, GraphicsUnit.Pixel)
             characterSize(i) = canvas.MeasureString(Text.Substring(i, 1), textFont, Drawing.PointF.Empty, Drawing.StringFormat.GenericTypographic).Width
             textFont.Dispose()
 
             totalSize += characterSize(i)
 
             If ((effect And TextEffect.EqualSpacing) <> 0 Or (effect And TextEffect.VariableSpacing) <> 0) AndAlso i = Text.Length - 1 Then
-                fontHeight = (area.Width - totalSize - 10) / (Text.Length - 1)
+                spacing = (area.Width - totalSize - 10) / (Text.Length - 1)
 
                 totalSize = 0
                 For j = 0 To Text.Length - 1
                     If j <> Text.Length - 1 Then
                         If (effect And TextEffect.EqualSpacing) <> 0 Then
-                            characterSize(j) += fontHeight
+                            characterSize(j) += spacing
                         ElseIf (effect And TextEffect.VariableSpacing) <> 0 Then
-                            characterSize(j) += _random.Next(0, CInt(Math.Max(0, fontHeight)))
+                            characterSize(j) += _random.Next(0, CInt(Math.Max(0, spacing)))
                         End If
                     End If
 
@@ -1063,7 +1063,7 @@ Public NotInheritable Class FormShield
         Dim glyphPath As New Drawing2D.GraphicsPath
 
         Dim x As Single = (area.Width - totalSize) / 2
-        textFont = New Drawing.Font("Arial", length, drawingFontStyle, GraphicsUnit.Pixel)
+        textFont = New Drawing.Font("Arial", emSize, drawingFontStyle, GraphicsUnit.Pixel)
         Dim y As Single = (area.Height - textFont.GetHeight(canvas)) / 2
         textFont.Dispose()
 
@@ -1071,15 +1071,15 @@ Public NotInheritable Class FormShield
         For i = 0 To Text.Length - 1
 
             thisGlyph = New Drawing2D.GraphicsPath
-            textFont = New Drawing.Font(characterFont(i), length, drawingFontStyle, GraphicsUnit.Pixel)
+            textFont = New Drawing.Font(characterFont(i), emSize, drawingFontStyle, GraphicsUnit.Pixel)
 
             Dim matrix As New Drawing2D.Matrix
 
             thisGlyph.AddString(Text.Substring(i, 1), textFont.FontFamily, textFont.Style, textFont.Size, Drawing.PointF.Empty, Drawing.StringFormat.GenericTypographic)
 
             If (effect And TextEffect.Angle) <> 0 Then
-                fontSize = canvas.MeasureString(Text.Substring(i, 1), textFont, Drawing.PointF.Empty, Drawing.StringFormat.GenericTypographic)
-                matrix.RotateAt(_random.Next(-10, 10), New Drawing.PointF(fontSize.Width / 2, fontSize.Height / 2), Drawing2D.MatrixOrder.Append)
+                textSize = canvas.MeasureString(Text.Substring(i, 1), textFont, Drawing.PointF.Empty, Drawing.StringFormat.GenericTypographic)
+                matrix.RotateAt(_random.Next(-10, 10), New Drawing.PointF(textSize.Width / 2, textSize.Height / 2), Drawing2D.MatrixOrder.Append)
             End If
 
             matrix.Translate(x, y, Drawing2D.MatrixOrder.Append)
