@@ -540,26 +540,26 @@ Public NotInheritable Class FormShield
         Get
             If Not IsDesignMode Then
                 Dim formFieldName As String = Me.UniqueID + "-Text"
-                Dim formShieldID As String = Me.ID + "-Text"
-                Dim formShieldUniqueID As String = Me.UniqueID.Replace(":", "-") + "-Text"
+                Dim hiddenFieldID As String = Me.ID + "-Text"
+                Dim stateKey As String = Me.UniqueID.Replace(":", "-") + "-Text"
 
-                If Me.PersistenceMethod = PersistenceMethod.ViewState AndAlso Not Me.ViewState(formShieldUniqueID) Is Nothing Then
+                If Me.PersistenceMethod = PersistenceMethod.ViewState AndAlso Not Me.ViewState(stateKey) Is Nothing Then
 
-                    Return Decrypt(CType(Me.ViewState(formShieldUniqueID), String))
+                    Return Decrypt(CType(Me.ViewState(stateKey), String))
 
-                ElseIf Me.PersistenceMethod = PersistenceMethod.SessionState AndAlso Not Me.Page.Session(formShieldUniqueID) Is Nothing Then
+                ElseIf Me.PersistenceMethod = PersistenceMethod.SessionState AndAlso Not Me.Page.Session(stateKey) Is Nothing Then
 
-                    Return Decrypt(CType(Me.Page.Session(formShieldUniqueID), String))
+                    Return Decrypt(CType(Me.Page.Session(stateKey), String))
 
                 ElseIf Me.PersistenceMethod = PersistenceMethod.FormField Then
 
                     ' If the persistence method is set to FormField and in a postback then restore the Text property from the form field once, before the field exists again (otherwise the designer throws an exception that the control doesn't exist)
-                    If Page.IsPostBack AndAlso Not Me.Page.Request.Form(formFieldName) Is Nothing AndAlso Me.FindControl(formShieldID) Is Nothing Then
+                    If Page.IsPostBack AndAlso Not Me.Page.Request.Form(formFieldName) Is Nothing AndAlso Me.FindControl(hiddenFieldID) Is Nothing Then
                         Me.Text = Decrypt(Me.Page.Request.Form(formFieldName))
                     End If
 
-                    If Not Me.FindControl(formShieldID) Is Nothing Then
-                        Return Decrypt(DirectCast(Me.FindControl(formShieldID), HtmlInputHidden).Value)
+                    If Not Me.FindControl(hiddenFieldID) Is Nothing Then
+                        Return Decrypt(DirectCast(Me.FindControl(hiddenFieldID), HtmlInputHidden).Value)
                     End If
 
                 End If
@@ -574,34 +574,34 @@ Public NotInheritable Class FormShield
         End Get
         Set(ByVal value As String)
             If Not IsDesignMode Then
-                Dim formFieldName As String = Me.ID + "-Text"
-                Dim formShieldUniqueID As String = Me.UniqueID.Replace(":", "-") + "-Text"
+                Dim hiddenFieldID As String = Me.ID + "-Text"
+                Dim stateKey As String = Me.UniqueID.Replace(":", "-") + "-Text"
 
                 If Me.PersistenceMethod = PersistenceMethod.ViewState Then
-                    Me.ViewState(formShieldUniqueID) = Encrypt(value)
+                    Me.ViewState(stateKey) = Encrypt(value)
 
-                    If IsSessionStateAvailable Then Me.Page.Session.Remove(formShieldUniqueID)
-                    If Not Me.FindControl(formFieldName) Is Nothing Then Me.Controls.Remove(Me.FindControl(formFieldName))
+                    If IsSessionStateAvailable Then Me.Page.Session.Remove(stateKey)
+                    If Not Me.FindControl(hiddenFieldID) Is Nothing Then Me.Controls.Remove(Me.FindControl(hiddenFieldID))
                 ElseIf Me.PersistenceMethod = PersistenceMethod.SessionState Then
-                    Me.Page.Session(formShieldUniqueID) = Encrypt(value)
+                    Me.Page.Session(stateKey) = Encrypt(value)
 
-                    Me.ViewState.Remove(formShieldUniqueID)
-                    If Not Me.FindControl(formFieldName) Is Nothing Then Me.Controls.Remove(Me.FindControl(formFieldName))
+                    Me.ViewState.Remove(stateKey)
+                    If Not Me.FindControl(hiddenFieldID) Is Nothing Then Me.Controls.Remove(Me.FindControl(hiddenFieldID))
                 ElseIf Me.PersistenceMethod = PersistenceMethod.FormField Then
-                    If Me.FindControl(formFieldName) Is Nothing Then
+                    If Me.FindControl(hiddenFieldID) Is Nothing Then
                         Dim formHiddenControl As New HtmlInputHidden
 
-                        formHiddenControl.ID = formFieldName
+                        formHiddenControl.ID = hiddenFieldID
                         formHiddenControl.Value = Encrypt(value)
 
                         Me.Controls.Add(formHiddenControl)
                     Else
-                        DirectCast(Me.FindControl(formFieldName), HtmlInputHidden).Value = Encrypt(value)
+                        DirectCast(Me.FindControl(hiddenFieldID), HtmlInputHidden).Value = Encrypt(value)
                     End If
 
                     ' Remove any ViewState and SessionState data that may exist
-                    Me.ViewState.Remove(formShieldUniqueID)
-                    If IsSessionStateAvailable Then Me.Page.Session.Remove(formShieldUniqueID)
+                    Me.ViewState.Remove(stateKey)
+                    If IsSessionStateAvailable Then Me.Page.Session.Remove(stateKey)
                 End If
             End If
         End Set
