@@ -747,8 +747,6 @@ Public NotInheritable Class FormShield
     End Sub
 
     Private Function BuildQueryString() As String
-        Dim queryString As String
-
         Dim properties As New StringBuilder
         Dim builder As New StringBuilder
 
@@ -829,9 +827,7 @@ Public NotInheritable Class FormShield
             End If
         End If
 
-        queryString = builder.ToString
-
-        Return queryString
+        Return builder.ToString
     End Function
 
     Private Function BuildUrl() As String
@@ -917,15 +913,12 @@ Public NotInheritable Class FormShield
         Dim cs As CryptoStream
 
         Dim IV() As Byte = ASCIIEncoding.UTF8.GetBytes(_secretIV)
-        Dim key() As Byte = _secretKey
 
-        cs = New CryptoStream(ms, provider.CreateDecryptor(key, IV), CryptoStreamMode.Write)
+        cs = New CryptoStream(ms, provider.CreateDecryptor(_secretKey, IV), CryptoStreamMode.Write)
         cs.Write(inputByteArray, 0, inputByteArray.Length)
         cs.FlushFinalBlock()
 
-        Dim ret As String = ASCIIEncoding.UTF8.GetString(ms.ToArray)
-
-        Return ret
+        Return ASCIIEncoding.UTF8.GetString(ms.ToArray)
     End Function
 
     Private Function DoStringArraysMatch(ByVal array1() As String, ByVal array2() As String) As Boolean
@@ -1184,19 +1177,16 @@ Public NotInheritable Class FormShield
         Dim cs As CryptoStream
 
         Dim IV() As Byte = ASCIIEncoding.UTF8.GetBytes(_secretIV)
-        Dim key() As Byte = _secretKey
 
-        cs = New CryptoStream(ms, provider.CreateEncryptor(key, IV), CryptoStreamMode.Write)
+        cs = New CryptoStream(ms, provider.CreateEncryptor(_secretKey, IV), CryptoStreamMode.Write)
         cs.Write(bytIn, 0, bytIn.Length)
         cs.FlushFinalBlock()
 
-        Dim ret As String = Convert.ToBase64String(ms.ToArray)
-        Return ret
+        Return Convert.ToBase64String(ms.ToArray)
     End Function
 
     Public Function GenerateImage() As Drawing.Bitmap
-        Dim imageWidth As Integer = CType(Me.Width.Value, Integer)
-        Dim output As New Drawing.Bitmap(imageWidth, CType(Me.Height.Value, Integer), ConvertPixelFormat(Me.PixelFormat))
+        Dim output As New Drawing.Bitmap(CType(Me.Width.Value, Integer), CType(Me.Height.Value, Integer), ConvertPixelFormat(Me.PixelFormat))
         Dim canvas As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(output)
         Dim area As New System.Drawing.RectangleF(0, 0, output.Width, output.Height)
         Dim originalSmoothing As Drawing2D.SmoothingMode = ConvertSmoothingMode(Me.SmoothingMode)
