@@ -912,13 +912,13 @@ Public NotInheritable Class FormShield
         Dim ms As New IO.MemoryStream
         Dim cs As CryptoStream
 
-        Dim IV() As Byte = ASCIIEncoding.UTF8.GetBytes(_secretIV)
+        Dim IV() As Byte = Encoding.UTF8.GetBytes(_secretIV)
 
         cs = New CryptoStream(ms, provider.CreateDecryptor(_secretKey, IV), CryptoStreamMode.Write)
         cs.Write(inputByteArray, 0, inputByteArray.Length)
         cs.FlushFinalBlock()
 
-        Return ASCIIEncoding.UTF8.GetString(ms.ToArray)
+        Return Encoding.UTF8.GetString(ms.ToArray)
     End Function
 
     Private Function DoStringArraysMatch(ByVal array1() As String, ByVal array2() As String) As Boolean
@@ -1171,12 +1171,12 @@ Public NotInheritable Class FormShield
     End Sub
 
     Private Function Encrypt(ByVal decryptedString As String) As String
-        Dim bytIn() As Byte = ASCIIEncoding.UTF8.GetBytes(decryptedString)
+        Dim bytIn() As Byte = Encoding.UTF8.GetBytes(decryptedString)
         Dim provider As New TripleDESCryptoServiceProvider
         Dim ms As New IO.MemoryStream
         Dim cs As CryptoStream
 
-        Dim IV() As Byte = ASCIIEncoding.UTF8.GetBytes(_secretIV)
+        Dim IV() As Byte = Encoding.UTF8.GetBytes(_secretIV)
 
         cs = New CryptoStream(ms, provider.CreateEncryptor(_secretKey, IV), CryptoStreamMode.Write)
         cs.Write(bytIn, 0, bytIn.Length)
@@ -1319,8 +1319,8 @@ Public NotInheritable Class FormShield
     Private Shared Function CreateSecretKey() As Byte()
         Dim provider As New TripleDESCryptoServiceProvider
         ' Derive the key from the application's machine key, so that it holds across restarts and on every server that shares the <machineKey>
-        Dim machineSigned As String = System.Web.Security.MachineKey.Encode(ASCIIEncoding.UTF8.GetBytes("FormShield"), System.Web.Security.MachineKeyProtection.Validation)
-        provider.Key = New Rfc2898DeriveBytes(machineSigned, ASCIIEncoding.UTF8.GetBytes("FormShield")).GetBytes(provider.KeySize \ 8)
+        Dim machineSigned As String = System.Web.Security.MachineKey.Encode(Encoding.UTF8.GetBytes("FormShield"), System.Web.Security.MachineKeyProtection.Validation)
+        provider.Key = New Rfc2898DeriveBytes(machineSigned, Encoding.UTF8.GetBytes("FormShield")).GetBytes(provider.KeySize \ 8)
         Return provider.Key
     End Function
 
