@@ -1368,11 +1368,11 @@ Public NotInheritable Class FormShield
         Dim queryString As System.Collections.Specialized.NameValueCollection
 
         If Not HttpContext.Current.Request.QueryString("properties") Is Nothing Then
-            Dim temp() As String = Decrypt(HttpUtility.UrlDecode(HttpContext.Current.Request.QueryString("properties"))).Split("&"c)
+            Dim pairs() As String = Decrypt(HttpUtility.UrlDecode(HttpContext.Current.Request.QueryString("properties"))).Split("&"c)
             queryString = New System.Collections.Specialized.NameValueCollection
 
-            For i = 0 To temp.Length - 1
-                queryString.Add(temp(i).Substring(0, temp(i).IndexOf("=")), temp(i).Substring(temp(i).IndexOf("=") + 1))
+            For i = 0 To pairs.Length - 1
+                queryString.Add(pairs(i).Substring(0, pairs(i).IndexOf("=")), pairs(i).Substring(pairs(i).IndexOf("=") + 1))
             Next
         Else
             queryString = HttpContext.Current.Request.QueryString
@@ -1424,9 +1424,9 @@ Public NotInheritable Class FormShield
             Dim controlProperties As PropertyDescriptorCollection = TypeDescriptor.GetProperties(Me)
             Dim componentChangeService As IComponentChangeService = Me.Site.GetService(GetType(IComponentChangeService))
             For i = 0 To propertyNames.Length - 1
-                Dim oldProperty As PropertyDescriptor = controlProperties.Find(propertyNames(i), True)
+                Dim changedProperty As PropertyDescriptor = controlProperties.Find(propertyNames(i), True)
 
-                componentChangeService.OnComponentChanged(Me, oldProperty, Nothing, oldProperty.GetValue(Me))
+                componentChangeService.OnComponentChanged(Me, changedProperty, Nothing, changedProperty.GetValue(Me))
             Next
         End If
     End Sub
