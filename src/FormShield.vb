@@ -1215,7 +1215,7 @@ Public NotInheritable Class FormShield
     End Function
 
     Private Function GenerateText() As String
-        Dim temp As String
+        Dim character As String
         Dim returnText As New StringBuilder
 
         Dim i As Integer
@@ -1236,36 +1236,36 @@ Public NotInheritable Class FormShield
 
         For i = 0 To TextLength - 1
             If (charStyle And TextStyle.Alpha) <> 0 Then
-                temp = temp + AlphaCharacters(_random.Next(0, AlphaCharacters.Length))
+                character = character + AlphaCharacters(_random.Next(0, AlphaCharacters.Length))
             End If
 
             If (charStyle And TextStyle.Numeric) <> 0 Then
-                temp = temp + NumericCharacters(_random.Next(0, NumericCharacters.Length))
+                character = character + NumericCharacters(_random.Next(0, NumericCharacters.Length))
             End If
 
             If (charStyle And TextStyle.Symbols) <> 0 Then
-                temp = temp + SymbolCharacters(_random.Next(0, SymbolCharacters.Length))
+                character = character + SymbolCharacters(_random.Next(0, SymbolCharacters.Length))
             End If
 
             Select Case caseStyle
                 Case TextCase.Lower
-                    temp = temp.ToLower(System.Globalization.CultureInfo.InvariantCulture)
+                    character = character.ToLower(System.Globalization.CultureInfo.InvariantCulture)
                 Case TextCase.Mixed
                     If _random.Next(0, 2) = 0 Then
-                        temp = temp.ToUpper(System.Globalization.CultureInfo.InvariantCulture)
+                        character = character.ToUpper(System.Globalization.CultureInfo.InvariantCulture)
                     Else
-                        temp = temp.ToLower(System.Globalization.CultureInfo.InvariantCulture)
+                        character = character.ToLower(System.Globalization.CultureInfo.InvariantCulture)
                     End If
                 Case TextCase.Upper
-                    temp = temp.ToUpper(System.Globalization.CultureInfo.InvariantCulture)
+                    character = character.ToUpper(System.Globalization.CultureInfo.InvariantCulture)
             End Select
 
-            If temp.Length > 1 Then
-                temp = temp.Substring(_random.Next(0, temp.Length), 1)
+            If character.Length > 1 Then
+                character = character.Substring(_random.Next(0, character.Length), 1)
             End If
 
-            returnText.Append(temp)
-            temp = String.Empty
+            returnText.Append(character)
+            character = String.Empty
         Next
 
         Return returnText.ToString
