@@ -1,5 +1,5 @@
 ''' <summary>
-''' The page jobs, through the example's pages and tests/site's as tests/run serves them.
+''' The page tests, through the example's pages and tests/site's as tests/run serves them.
 ''' </summary>
 Public Class PageTests
     Private Shared ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("FORMSHIELD_URL"), "http://127.0.0.1:8090")
