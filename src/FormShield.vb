@@ -1004,7 +1004,7 @@ Public NotInheritable Class FormShield
             textFont.Dispose()
         Loop While textSize.Width > area.Width Or textSize.Height > area.Height
 
-        ' Adjust the font length slightly so that it sits nicely within the image
+        ' Adjust the font size slightly so that it sits nicely within the image
         emSize -= emSize / 8
 
         ' Determine the size of each character in the string
